@@ -93,7 +93,7 @@ uint16_t *ME30SConsume(double nAmount, const uint16_t *sCartID, const uint16_t *
     forget();
     snprintf(order[0], sizeof order[0], "%ld%06ld", (long)now.tv_sec, (long)now.tv_usec);
     int approved = presented && *presented;
-    for (int i = 0; i < 6 && approved && presented; i++) {
+    for (int i = 0; i < 6 && presented; i++) {
         const char *bar = strchr(presented, '|');
         snprintf(card[i], sizeof card[i], "%.*s", (int)(bar ? bar - presented : strlen(presented)), presented);
         presented = bar ? bar + 1 : NULL;
