@@ -108,9 +108,8 @@ Public Class ME30S
         CardHolderName = ME30SGetCardHolderName()
         PAN = ME30SGetPAN()
 
-        ' If the name contains the PAN, it is treated as raw track data. An empty PAN matches at
-        ' position 1, so it takes this path too.
-        If InStr(1, CardHolderName, PAN, vbTextCompare) > 0 Then
+        ' If the name contains the PAN, it is treated as raw track data.
+        If PAN <> "" And InStr(1, CardHolderName, PAN, vbTextCompare) > 0 Then
             arrCardHolderName = Split(CardHolderName, "^")
             ' Only exactly three caret-separated fields are accepted, and the middle one is the
             ' name. For example, "B1234^DOE/JOHN^2512" gives "DOE/JOHN"; any other field count
@@ -177,8 +176,13 @@ Public Class ME30S
 
         Dim oHTTPS As New BrivenixUtil.HTTPS
         ' Status and Message are passed ByRef again, so the gateway lookup gets the device values
-        ' and may replace them. AuthCode is then overwritten by AuthIDResponse.
+        ' and may replace them. AuthCode is then overwritten by AuthIDResponse, unless the lookup
+        ' fails: then Message tells why.
         oHTTPS.GetTransactionDetails(SignatureKey, OrderNumber, TID, RRN, STAN, AuthIDResponse, MID, ApplId, ApplName, CardType, SignatureRequired, Status, Message)
+        If Err.Number <> 0 Then
+            Message = Err.Description
+            Exit Sub
+        End If
 
         'Customize
         AuthCode = AuthIDResponse

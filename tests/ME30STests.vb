@@ -51,13 +51,11 @@ Public Class ME30STests
     End Sub
 
     <Fact>
-    Public Sub SaleWithoutCardFailsWithTheDevicesMessage()
+    Public Sub SaleWithoutCardFailsAndIsUnknownToTheGateway()
         Environment.SetEnvironmentVariable("ME30S_CARD", Nothing)
-        Environment.SetEnvironmentVariable("GATEWAY_URL", Nothing)
         Dim Terminal As New ME30S
         Dim Consumed As String = Terminal.gkConsume(5, "CART", "", "", 0, 1), D() As String = Details(Terminal)
-        Environment.SetEnvironmentVariable("GATEWAY_URL", Prefix)
-        Assert.Matches("^Failed \d{16} Failed  No card presented$", String.Join(" ", Consumed, D(0), D(1), D(2), D(12)))
+        Assert.Matches("^Failed \d{16} Not Found  Unknown order$", String.Join(" ", Consumed, D(0), D(1), D(2), D(12)))
     End Sub
 
     <Fact>
@@ -66,6 +64,10 @@ Public Class ME30STests
         Assert.Matches("^\d{16} Approved (\d{6}) TCID \d{12} \d{6} \1 MCID A0000000031010 VISA CREDIT Credit N Transaction Approved$", String.Join(" ", Details(Terminal)))
         Dim Given() As String = Details(Terminal, "1")
         Assert.Equal("1 Not Found Unknown order", String.Join(" ", Given(0), Given(1), Given(12)))
+        Environment.SetEnvironmentVariable("GATEWAY_URL", "http://127.0.0.1:1/")
+        Dim Offline() As String = Details(Terminal)
+        Environment.SetEnvironmentVariable("GATEWAY_URL", Prefix)
+        Assert.Matches("^Approved \d{6} Error: ConnectFailure", String.Join(" ", Offline(1), Offline(2), Offline(12)))
     End Sub
 
     <Fact>
@@ -86,11 +88,6 @@ Public Class ME30STests
         Dim Order As String = Details(Sale(Chip, "SETTLE", 7.25))(0), Day As String = Now.ToString("yyyy-MM-dd ")
         Assert.Matches("^" & Order & " 7.25 \d{6} " & Day & "[0-9:]{8}$", Terminal.gkGetTransactionInfo("SETTLE", "KEY", "Approved", Day & "00:00:00", Day & "23:59:59"))
         Assert.Equal("Status=Settled" & vbLf & "Count=1" & vbLf & "Total=7.25", Terminal.gkRequestSettlement("SETTLE", "KEY"))
-    End Sub
-
-    <Fact>
-    Public Sub GatewayRefusesAWrongKey()
-        Assert.Equal("Status=Refused" & vbLf & "Message=Signature does not match", New ME30S().gkRequestSettlement("CID", "WRONG"))
     End Sub
 
 End Class

@@ -6,7 +6,7 @@ Public Module Gateway
     End Class
 
     Private ReadOnly Sales As New List(Of Sale)
-    Private ReadOnly ApplicationNames As New Dictionary(Of String, String) From {{"A0000000031010", "VISA CREDIT"}, {"A0000000041010", "MASTERCARD"}}
+    Private ReadOnly ApplicationNames As New Dictionary(Of String, String) From {{"A0000000031010", "VISA CREDIT"}}
 
     Sub Main(ByVal Args() As String)
         Start(Args(0), Args(1))
