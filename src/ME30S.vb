@@ -79,16 +79,14 @@ Public Class ME30S
 
     Function gkGetPIN() As <MarshalAs(UnmanagedType.BStr)> String
         On Error Resume Next
-        Dim Result As String
-        Result = ME30SGetPIN()
+        ME30SGetPIN()
         ' Whatever the device returns, callers always get an empty string.
         gkGetPIN = ""
     End Function
 
     Function gkGetTrack2() As <MarshalAs(UnmanagedType.BStr)> String
         On Error Resume Next
-        Dim Result As String
-        Result = ME30SGetTrack2()
+        ME30SGetTrack2()
         ' Callers always get an empty string here.
         gkGetTrack2 = ""
     End Function
@@ -127,16 +125,14 @@ Public Class ME30S
 
     Function gkGetDE55() As <MarshalAs(UnmanagedType.BStr)> String
         On Error Resume Next
-        Dim Result As String
-        Result = ME30SGetDE55()
+        ME30SGetDE55()
         ' Callers always get an empty string here.
         gkGetDE55 = ""
     End Function
 
     Function gkGetDE55TC() As <MarshalAs(UnmanagedType.BStr)> String
         On Error Resume Next
-        Dim Result As String
-        Result = ME30SGetDE55TC()
+        ME30SGetDE55TC()
         ' Callers always get an empty string here.
         gkGetDE55TC = ""
     End Function
